@@ -1149,6 +1149,16 @@ Public Class BDS2VbAPICls
 #End Region
     Public Function GetLocalDateTime(ByRef p_dateTime As BDS2_DateAndTime) As Integer
         Dim rspVal As Integer = message.e_bds_bcerrUnknown
+        Dim localNow As DateTime = DateTime.Now
+        p_dateTime.year = localNow.Year
+        p_dateTime.month = localNow.Month
+        p_dateTime.day = localNow.Day
+        p_dateTime.hours = localNow.Hour
+        p_dateTime.minutes = localNow.Minute
+        p_dateTime.seconds = localNow.Second
+        p_dateTime.millis = localNow.Millisecond
+        p_dateTime.usec = (localNow.Ticks \ 10) Mod 1000
+        rspVal = message.e_bds_bcerrSuccess
 
         Return rspVal
     End Function
