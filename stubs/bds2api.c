@@ -45,7 +45,6 @@
 #define BDS2_STD_MIN_FREQ 308000
 #define BDS2_STD_MAX_FREQ 252000000
 #define BDS2_AVG_MAX_WIN_SIZE_SIMPLE 16
-#define BDS2_MAX_DATA_UPDATE_RATE 100
 
 enum { e_bds2StatusIdle = 0, e_bds2StatusAGCOff = 1 };
 enum { e_bds2_receiver = 2 };
@@ -57,6 +56,7 @@ enum { e_bds2_10kHz = 2 };
 #define SIM_LOAD_L 0.5e-6
 #define SIM_CURRENT 2.0
 #define SIM_VERSION_DATE 20261216
+#define SIM_DEFAULT_UPDATE_RATE 100 /* ms, inside the data update rate's range */
 
 typedef struct { char name[BDS2_MAX_ERROR_MES_SIZE]; int16_t major, minor; int32_t versionDate; } VersionInfo;
 typedef struct { int16_t year, month, day, hours, minutes, seconds, millis, usec; } DateAndTime;
@@ -286,7 +286,7 @@ int bds2dll_initStdConfig(int index, StdConfig *cfg, Fundamentals *funds, MultiS
     memset(funds, 0, sizeof *funds);
     memset(states, 0, sizeof *states);
     cfg->numFunds = 1;
-    cfg->dataUpdateRate = BDS2_MAX_DATA_UPDATE_RATE;
+    cfg->dataUpdateRate = SIM_DEFAULT_UPDATE_RATE;
     for (int i = 0; i < BDS2_MAX_FUNDAMENTALS; i++) {
         funds->fund[i].detFilter = e_bds2_10kHz;
         funds->fund[i].vNoiseLevel = BDS2_DEFAULT_V_NOISE_LVL;
