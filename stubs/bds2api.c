@@ -85,7 +85,6 @@ typedef struct { int32_t ErrorCode; char ErrorMessage[BDS2_MAX_ERROR_MES_SIZE]; 
 
 typedef struct {
     int powered, connected, configured, scanning;
-    char host[256];
     int64_t clockOffsetUs;
     AttnConfig attn;
     AvgConfig avg;
@@ -147,7 +146,6 @@ int bds2dll_connectTCPIP(int index, char *host, int timeoutMillis)
     if (host == NULL || host[0] == '\0') return e_bds_bcerrInvalidArgument;
     Instrument *p = &inst[index];
     if (!p->powered) power_on(p);
-    snprintf(p->host, sizeof p->host, "%s", host);
     p->connected = 1;
     return e_bds_bcerrSuccess;
 }
@@ -277,6 +275,15 @@ int bds2dll_getAvgConfig(int index, AvgConfig *c)
     return rsp;
 }
 
+static int store_std_config(Instrument *p, StdConfig *cfg, Fundamentals *funds, MultiStates *states)
+{
+    p->std = *cfg;
+    p->funds = *funds;
+    p->states = *states;
+    p->configured = 1;
+    return e_bds_bcerrSuccess;
+}
+
 int bds2dll_initStdConfig(int index, StdConfig *cfg, Fundamentals *funds, MultiStates *states)
 {
     int rsp;
@@ -293,11 +300,7 @@ int bds2dll_initStdConfig(int index, StdConfig *cfg, Fundamentals *funds, MultiS
         funds->fund[i].iNoiseLevel = BDS2_DEFAULT_I_NOISE_LVL;
     }
     funds->fund[0].freqHz = 13560000;
-    p->std = *cfg;
-    p->funds = *funds;
-    p->states = *states;
-    p->configured = 1;
-    return rsp;
+    return store_std_config(p, cfg, funds, states);
 }
 
 int bds2dll_setStdConfig(int index, StdConfig *cfg, Fundamentals *funds, MultiStates *states)
@@ -311,11 +314,7 @@ int bds2dll_setStdConfig(int index, StdConfig *cfg, Fundamentals *funds, MultiSt
             return e_bds_bcerrFund1FreqOutofRange + (int)i;
     if (cfg->dataUpdateRate < BDS2_STD_MIN_DATA_UPDATE_RATE || cfg->dataUpdateRate > BDS2_STD_MAX_DATA_UPDATE_RATE)
         return e_bds_bcerrDataUpdateRateOutofRange;
-    p->std = *cfg;
-    p->funds = *funds;
-    p->states = *states;
-    p->configured = 1;
-    return rsp;
+    return store_std_config(p, cfg, funds, states);
 }
 
 int bds2dll_getStdConfig(int index, StdConfig *cfg, Fundamentals *funds, MultiStates *states)
