@@ -1084,9 +1084,8 @@ Public Class BDS2VbAPICls
     ''' <returns>Success code, or -1 on error. A negative value in outInt signifies an error.</returns>
     Public Function VbConvertStringToInt(ByVal inputString As String, ByRef outInt As Integer) As Integer
         ' Accepts only ASCII '0' to '9', so signs, spaces and separators give -1 both as the
-        ' result and in outInt. Input that passes the check can still fail in CInt. An empty
-        ' string skips the loop and CInt("") raises InvalidCastException. "3000000000" exceeds
-        ' 2147483647 and raises OverflowException. Nothing raises NullReferenceException at
+        ' result and in outInt. An empty string, or digits past 2147483647 such as "3000000000",
+        ' fail in Integer.TryParse and give -1 the same way. Nothing raises NullReferenceException at
         ' Length. On success the result is e_bds_bcerrSuccess (33554434), not 0.
         Dim rspVal As Integer = message.e_bds_bcerrSuccess
         Dim i As Integer
@@ -1096,7 +1095,10 @@ Public Class BDS2VbAPICls
                 Return -1
             End If
         Next i
-        outInt = CInt(inputString)
+        If Not Integer.TryParse(inputString, outInt) Then
+            outInt = -1
+            Return -1
+        End If
         Return rspVal
     End Function
 

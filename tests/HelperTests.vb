@@ -8,6 +8,11 @@ Public Class HelperTests
         Assert.Equal(13560000, n)
         Assert.Equal(-1, api.VbConvertStringToInt("-5", n))
         Assert.Equal(-1, n)
+        For Each bad In {"", "3000000000"}
+            n = 0
+            Assert.Equal(-1, api.VbConvertStringToInt(bad, n))
+            Assert.Equal(-1, n)
+        Next
     End Sub
 
     <Fact>
