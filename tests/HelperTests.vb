@@ -6,9 +6,7 @@ Public Class HelperTests
         Dim n As Integer
         Assert.Equal(CInt(message.e_bds_bcerrSuccess), api.VbConvertStringToInt("13560000", n))
         Assert.Equal(13560000, n)
-        Assert.Equal(-1, api.VbConvertStringToInt("-5", n))
-        Assert.Equal(-1, n)
-        For Each bad In {"", "3000000000"}
+        For Each bad In {"-5", "", "3000000000"}
             n = 0
             Assert.Equal(-1, api.VbConvertStringToInt(bad, n))
             Assert.Equal(-1, n)
