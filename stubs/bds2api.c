@@ -50,6 +50,7 @@ enum { e_bds2StatusIdle = 0, e_bds2StatusAGCOff = 1 };
 enum { e_bds2_receiver = 2 };
 enum { e_bds2AGC_ON = 1 };
 enum { e_bds2ResetDelay10ms = 10 };
+enum { e_bds2Attn6dB = 6, e_bds2Attn30dB = 30 };
 enum { e_bds2_10kHz = 2 };
 
 #define SIM_LOAD_R 50.0
@@ -234,7 +235,7 @@ int bds2dll_initAttenuation(int index, AttnConfig *a)
 
 static int is_attenuation(uint8_t dB)
 {
-    return dB <= 30 && dB % 6 == 0;
+    return dB <= e_bds2Attn30dB && dB % e_bds2Attn6dB == 0;
 }
 
 int bds2dll_setAttenuation(int index, AttnConfig *a)
