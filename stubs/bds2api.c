@@ -124,13 +124,18 @@ static Instrument *connected(int index, int *rsp)
     return &inst[index];
 }
 
-int bds2dll_getDLLRevision(VersionInfo *v)
+static void fill_version(VersionInfo *v, const char *name)
 {
     memset(v, 0, sizeof *v);
-    snprintf(v->name, sizeof v->name, "BDS2 stand-in library");
+    snprintf(v->name, sizeof v->name, "%s", name);
     v->major = 1;
     v->minor = 0;
     v->versionDate = SIM_VERSION_DATE;
+}
+
+int bds2dll_getDLLRevision(VersionInfo *v)
+{
+    fill_version(v, "BDS2 stand-in library");
     return e_bds_bcerrSuccess;
 }
 
@@ -163,11 +168,7 @@ int bds2dll_getBDS2Revision(int index, VersionInfo *v)
 {
     int rsp;
     if (!connected(index, &rsp)) return rsp;
-    memset(v, 0, sizeof *v);
-    snprintf(v->name, sizeof v->name, "BDS2 simulated instrument");
-    v->major = 1;
-    v->minor = 0;
-    v->versionDate = SIM_VERSION_DATE;
+    fill_version(v, "BDS2 simulated instrument");
     return rsp;
 }
 
